@@ -1,0 +1,111 @@
+Imports Newtonsoft.Json.Linq
+Imports System.IO
+Imports System.Net
+Imports System.IO.Compression
+Imports System.Windows
+
+Class MainWindow
+
+    Dim strPath As String
+    Dim strFilename As String = "Galvitec Player3.exe"
+    Dim strDefaultLocation As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\Galvitec Player3 (Silkworm)"
+    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
+        Dim jsonVersion As String = getWebRequest("https://www.updates.example/silkworm/php/getversioninfo-installer.php")
+        If jsonVersion <> Nothing Then
+            Dim jArr As JArray = JArray.Parse(jsonVersion)
+            For Each jObj As JToken In jArr
+                If jObj.SelectToken("option_name") = "appver" Then
+                    tbLatestVersion.Text = "R" & jObj.SelectToken("option_value")
+                End If
+                If jObj.SelectToken("option_name") = "fileversion" Then
+                    tbFileVersion.Text = jObj.SelectToken("option_value")
+                End If
+            Next
+        End If
+        Dim strInstalledVersion As String
+        Dim CommandLineArgs = Environment.GetCommandLineArgs
+        If CommandLineArgs.Length = 2 Then
+            strPath = CommandLineArgs(1)
+            strInstalledVersion = FileVersionInfo.GetVersionInfo(strPath + "\" + strFilename).FileVersion
+            isUpgrade(strInstalledVersion)
+        Else
+            Dim strTrialPath = Environment.CurrentDirectory
+            strInstalledVersion = findInstall(strTrialPath, strFilename)
+            If strInstalledVersion <> "0" Then
+                isUpgrade(strInstalledVersion)
+            Else
+                strTrialPath = strDefaultLocation
+                strInstalledVersion = findInstall(strTrialPath, strFilename)
+                If strInstalledVersion <> "0" Then
+                    isUpgrade(strInstalledVersion)
+                Else
+                    stsBar.Text = "Silkworm is not installed in the default location," & Environment.NewLine & "please use the other upgrader or installer app!" & Environment.NewLine & strTrialPath
+                    btnUpgrade.IsEnabled = False
+                End If
+            End If
+        End If
+    End Sub
+    Private Sub btnExit_Click(sender As Object, e As RoutedEventArgs) Handles btnExit.Click
+        Me.Close()
+    End Sub
+    Function findInstall(strProposedPath As String, strFilename As String)
+        Dim di As New IO.DirectoryInfo(strProposedPath)
+        If Directory.Exists(strProposedPath) Then
+            Try
+                Dim aryFi As IO.FileInfo() = di.GetFiles(strFilename)
+                Dim strInstalledVersion = FileVersionInfo.GetVersionInfo(strProposedPath + "\" + strFilename).FileVersion
+                strPath = strProposedPath
+                findInstall = strInstalledVersion
+            Catch ex As Exception
+                findInstall = "0"
+            End Try
+        Else
+            findInstall = "0"
+        End If
+    End Function
+    Sub downloadUpdate(strUpdatePath As String)
+        Dim client As New WebClient()
+        Dim strFilename As String = "silkworm-upgrade-payload.zip"
+        client.DownloadFile("https://www.updates.example/silkworm/download/updater/" + strFilename,
+                                Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\" + strFilename)
+        Try
+            stsBar.Text = "Unzipping Upgrade..."
+            Dim checkprocess() As Process
+            checkprocess = Process.GetProcessesByName("Galvitec Player3")
+            Do While checkprocess.Length > 0
+                MsgBox("Please close Silkworm to continue", , "Silkworm Updater")
+                checkprocess = Process.GetProcessesByName("Galvitec Player3")
+            Loop
+            ZipFile.ExtractToDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) +
+                               "\" + strFilename, strUpdatePath, True)
+            System.IO.File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) +
+                                    "\" + strFilename)
+            stsBar.Text = "Upgrade complete"
+            Dim myAssembly = Reflection.Assembly.GetEntryAssembly.GetName()
+            getWebRequest("https://www.updates.example/silkworm/php/adddownloadlog.php?username=UPDATEAPP&from=" & intInstalled & "&to=" & intLatest & "&filename=" & myAssembly.Name)
+            MsgBox("All done!", , "Silkworm Updater")
+        Catch ex As Exception
+            stsBar.Text = "Error updating"
+            MsgBox("Error when updating!", , "Silkworm Updater")
+            MsgBox(ex.ToString)
+        End Try
+    End Sub
+    Dim intInstalled, intLatest As Short
+    Sub isUpgrade(strInstalledVersion As String)
+        intInstalled = Int(strInstalledVersion.Replace(".", ""))
+        intLatest = Int(tbFileVersion.Text.Replace(".", ""))
+        If intLatest > intInstalled Then
+            stsBar.Text = "Upgrade available - Click Upgrade button" & Environment.NewLine & "[" & strPath & "]"
+
+            btnUpgrade.IsEnabled = True
+        Else
+            stsBar.Text = "No upgrade available - Running latest version" & Environment.NewLine & "[" & strPath & "]"
+            btnUpgrade.IsEnabled = False
+
+        End If
+    End Sub
+    Private Sub btnUpgrade_Click(sender As Object, e As RoutedEventArgs) Handles btnUpgrade.Click
+        downloadUpdate(strPath)
+    End Sub
+
+End Class
