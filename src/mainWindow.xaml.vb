@@ -10,12 +10,12 @@ Class MainWindow
     Dim strFilename As String = "Galvitec Player3.exe"
     Dim strDefaultLocation As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\Galvitec Player3 (Silkworm)"
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-        Dim jsonVersion As String = getWebRequest("https://www.updates.example/silkworm/php/getversioninfo-installer.php")
+        Dim jsonVersion As String = getWebRequest(My.Settings.UpdateServer & "/php/getversioninfo-installer.php")
         If jsonVersion <> Nothing Then
             Dim jArr As JArray = JArray.Parse(jsonVersion)
             For Each jObj As JToken In jArr
                 If jObj.SelectToken("option_name") = "appver" Then
-                    tbLatestVersion.Text = "R" & jObj.SelectToken("option_value")
+                    tbLatestVersion.Text = "R" & CStr(jObj.SelectToken("option_value"))
                 End If
                 If jObj.SelectToken("option_name") = "fileversion" Then
                     tbFileVersion.Text = jObj.SelectToken("option_value")
@@ -66,7 +66,7 @@ Class MainWindow
     Sub downloadUpdate(strUpdatePath As String)
         Dim client As New WebClient()
         Dim strFilename As String = "silkworm-upgrade-payload.zip"
-        client.DownloadFile("https://www.updates.example/silkworm/download/updater/" + strFilename,
+        client.DownloadFile(My.Settings.UpdateServer & "/download/updater/" + strFilename,
                                 Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\" + strFilename)
         Try
             stsBar.Text = "Unzipping Upgrade..."
@@ -82,7 +82,7 @@ Class MainWindow
                                     "\" + strFilename)
             stsBar.Text = "Upgrade complete"
             Dim myAssembly = Reflection.Assembly.GetEntryAssembly.GetName()
-            getWebRequest("https://www.updates.example/silkworm/php/adddownloadlog.php?username=UPDATEAPP&from=" & intInstalled & "&to=" & intLatest & "&filename=" & myAssembly.Name)
+            getWebRequest(My.Settings.UpdateServer & "/php/adddownloadlog.php?username=UPDATEAPP&from=" & intInstalled & "&to=" & intLatest & "&filename=" & myAssembly.Name)
             MsgBox("All done!", , "Silkworm Updater")
         Catch ex As Exception
             stsBar.Text = "Error updating"
