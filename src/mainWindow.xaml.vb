@@ -21,6 +21,9 @@ Class MainWindow
                     tbFileVersion.Text = jObj.SelectToken("option_value")
                 End If
             Next
+        Else
+            stsBar.Text = "Could not reach the update server"
+            Exit Sub
         End If
         Dim strInstalledVersion As String
         Dim CommandLineArgs = Environment.GetCommandLineArgs
@@ -66,9 +69,9 @@ Class MainWindow
     Sub downloadUpdate(strUpdatePath As String)
         Dim client As New WebClient()
         Dim strFilename As String = "silkworm-upgrade-payload.zip"
-        client.DownloadFile(My.Settings.UpdateServer & "/download/updater/" + strFilename,
-                                Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\" + strFilename)
         Try
+            client.DownloadFile(My.Settings.UpdateServer & "/download/updater/" + strFilename,
+                                Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\" + strFilename)
             stsBar.Text = "Unzipping Upgrade..."
             Dim checkprocess() As Process
             checkprocess = Process.GetProcessesByName("Galvitec Player3")
@@ -82,7 +85,7 @@ Class MainWindow
                                     "\" + strFilename)
             stsBar.Text = "Upgrade complete"
             Dim myAssembly = Reflection.Assembly.GetEntryAssembly.GetName()
-            getWebRequest(My.Settings.UpdateServer & "/php/adddownloadlog.php?username=UPDATEAPP&from=" & intInstalled & "&to=" & intLatest & "&filename=" & myAssembly.Name)
+            getWebRequest(My.Settings.UpdateServer & "/php/adddownloadlog.php?username=UPDATEAPP&from=" & intInstalled.ToString & "&to=" & intLatest.ToString & "&filename=" & myAssembly.Name)
             MsgBox("All done!", , "Silkworm Updater")
         Catch ex As Exception
             stsBar.Text = "Error updating"
@@ -90,10 +93,10 @@ Class MainWindow
             MsgBox(ex.ToString)
         End Try
     End Sub
-    Dim intInstalled, intLatest As Short
+    Dim intInstalled, intLatest As Version
     Sub isUpgrade(strInstalledVersion As String)
-        intInstalled = Int(strInstalledVersion.Replace(".", ""))
-        intLatest = Int(tbFileVersion.Text.Replace(".", ""))
+        intInstalled = New Version(strInstalledVersion)
+        intLatest = New Version(tbFileVersion.Text)
         If intLatest > intInstalled Then
             stsBar.Text = "Upgrade available - Click Upgrade button" & Environment.NewLine & "[" & strPath & "]"
 
