@@ -85,7 +85,7 @@ Class MainWindow
                                     "\" + strFilename)
             stsBar.Text = "Upgrade complete"
             Dim myAssembly = Reflection.Assembly.GetEntryAssembly.GetName()
-            getWebRequest(My.Settings.UpdateServer & "/php/adddownloadlog.php?username=UPDATEAPP&from=" & intInstalled.ToString & "&to=" & intLatest.ToString & "&filename=" & myAssembly.Name)
+            getWebRequest(My.Settings.UpdateServer & "/php/adddownloadlog.php?username=UPDATEAPP&from=" & verInstalled.ToString & "&to=" & verLatest.ToString & "&filename=" & myAssembly.Name)
             MsgBox("All done!", , "Silkworm Updater")
         Catch ex As Exception
             stsBar.Text = "Error updating"
@@ -93,11 +93,11 @@ Class MainWindow
             MsgBox(ex.ToString)
         End Try
     End Sub
-    Dim intInstalled, intLatest As Version
+    Dim verInstalled, verLatest As Version
     Sub isUpgrade(strInstalledVersion As String)
-        intInstalled = New Version(strInstalledVersion)
-        intLatest = New Version(tbFileVersion.Text)
-        If intLatest > intInstalled Then
+        verInstalled = New Version(strInstalledVersion)
+        verLatest = New Version(tbFileVersion.Text)
+        If verLatest > verInstalled Then
             stsBar.Text = "Upgrade available - Click Upgrade button" & Environment.NewLine & "[" & strPath & "]"
 
             btnUpgrade.IsEnabled = True
