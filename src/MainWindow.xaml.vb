@@ -52,10 +52,8 @@ Class MainWindow
         Me.Close()
     End Sub
     Function findInstall(strProposedPath As String, strFilename As String)
-        Dim di As New IO.DirectoryInfo(strProposedPath)
         If Directory.Exists(strProposedPath) Then
             Try
-                Dim aryFi As IO.FileInfo() = di.GetFiles(strFilename)
                 Dim strInstalledVersion = FileVersionInfo.GetVersionInfo(strProposedPath + "\" + strFilename).FileVersion
                 strPath = strProposedPath
                 findInstall = strInstalledVersion
